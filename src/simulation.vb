@@ -99,11 +99,11 @@ Public Class simulation
         ax = 200
 
         'シミュレーション用機体初期化
-        body(0) = New Bitmap(My.Application.Info.DirectoryPath + "\picture\body1.png")
-        body(1) = New Bitmap(My.Application.Info.DirectoryPath + "\picture\body2.png")
+        body(0) = New Bitmap(My.Application.Info.DirectoryPath + "/picture/body1.png")
+        body(1) = New Bitmap(My.Application.Info.DirectoryPath + "/picture/body2.png")
 
         'シミュレーション用コース初期化
-        course = New Bitmap(My.Application.Info.DirectoryPath + "\picture\course.png")
+        course = New Bitmap(My.Application.Info.DirectoryPath + "/picture/course.png")
 
         '描画先とするImageオブジェクトを作成する
         '最初に描画先となるImageオブジェクトを作成しておく
@@ -478,7 +478,7 @@ Public Class simulation
     End Sub
 
     Private Sub OptionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionToolStripMenuItem.Click
-        opt.ShowDialog()
+        OptionsForm.ShowDialog()
     End Sub
 
     Private Sub VersionToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles VersionToolStripMenuItem.Click

@@ -8,6 +8,7 @@ Public Class JobTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not program.IsDisposed Then program.Close()
+        IO.Directory.Delete(home, True)
     End Sub
 
     <Fact>

@@ -13,6 +13,7 @@ Public Class RuleTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         program.Close()
+        IO.Directory.Delete(home, True)
     End Sub
 
     Private Sub Block(ByVal x As Integer, ByVal y As Integer, ByVal type As Integer, Optional ByVal yes As Integer = 0,

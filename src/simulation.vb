@@ -541,7 +541,7 @@ Public Class simulation
             'サイズ、バージョン取得
             Input(1, size)
             Input(1, ver)
-        Catch ex As System.IO.IOException
+        Catch ex As Exception
             'ファイルフォーマットエラー処理
             size = 1
             ver = 0
@@ -556,7 +556,7 @@ Public Class simulation
                 Input(1, type)
                 Input(1, yes) : Input(1, no)
                 Input(1, data1) : Input(1, data2)
-            Catch ex As System.IO.IOException
+            Catch ex As Exception
                 'ファイルフォーマットエラー処理
                 x = -1
                 y = -1

@@ -29,6 +29,16 @@ Public Class JobTests
 
         Assert.Equal("test.blo - pblock Ver.1.00.00.00（評価版）", program.Text)
         Assert.Equal({6, 0, 1, 50, 60}, {iType(3, 4), iYes(3, 4), iNo(3, 4), iData1(3, 4), iData2(3, 4)})
+
+        ' Fields that aren't numbers, in the header or a record, leave the file closed, so the
+        ' next file still opens.
+        Dim bad As String = WriteBlocks(home)
+        IO.File.WriteAllText(bad, "x,1" & vbCrLf & "3,4,6,x,1,50,60" & vbCrLf)
+        AnswerFileDialog(program.OpenFileDialog1, bad)
+        program.OpenToolStripMenuItem.PerformClick()
+        AnswerFileDialog(program.OpenFileDialog1, WriteBlocks(home, {5, 6, 7, 0, 0, 0, 0}))
+        program.OpenToolStripMenuItem.PerformClick()
+        Assert.Equal(7, iType(5, 6))
     End Sub
 
     <Fact>

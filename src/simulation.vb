@@ -203,7 +203,7 @@ Public Class simulation
         Dim tempX2, tempY2 As Double
         Dim tempX3, tempy3 As Double
         Dim cpt(2) As PointF
-        Dim tempname As Double
+        Dim line_level As Double
         Static cnt As Integer = 0
 
         '//左右モータパワーを加速度で求める///////////////////////////////////////////////////////////////////
@@ -293,12 +293,12 @@ Public Class simulation
             ' exactly opaque black (any other value); grey or tinted pixels read as off. The
             ' Double coordinates are rounded to Integer for GetPixel.
             If sSENSOR_NOT = "0" Then
-                tempname = 255
+                line_level = 255
             Else
-                tempname = 0
+                line_level = 0
             End If
 
-            If course.GetPixel(pt, rv) = Color.FromArgb(255, tempname, tempname, tempname) Then
+            If course.GetPixel(pt, rv) = Color.FromArgb(255, line_level, line_level, line_level) Then
                 e.Graphics.FillEllipse(Brushes.Red, CSng(pt - 3), CSng(rv - 3), 6, 6)
                 sensor = sensor Or 1
             Else
@@ -306,7 +306,7 @@ Public Class simulation
                 sensor = sensor And (Not 1)
             End If
 
-            If course.GetPixel(tempx, tempy) = Color.FromArgb(255, tempname, tempname, tempname) Then
+            If course.GetPixel(tempx, tempy) = Color.FromArgb(255, line_level, line_level, line_level) Then
                 e.Graphics.FillEllipse(Brushes.Red, CSng(tempx - 3), CSng(tempy - 3), 6, 6)
                 sensor = sensor Or 2
             Else
@@ -314,7 +314,7 @@ Public Class simulation
                 sensor = sensor And (Not 2)
             End If
 
-            If course.GetPixel(tempX2, tempY2) = Color.FromArgb(255, tempname, tempname, tempname) Then
+            If course.GetPixel(tempX2, tempY2) = Color.FromArgb(255, line_level, line_level, line_level) Then
                 e.Graphics.FillEllipse(Brushes.Red, CSng(tempX2 - 3), CSng(tempY2 - 3), 6, 6)
                 sensor = sensor Or 4
             Else
@@ -322,7 +322,7 @@ Public Class simulation
                 sensor = sensor And (Not 4)
             End If
 
-            If course.GetPixel(tempX3, tempy3) = Color.FromArgb(255, tempname, tempname, tempname) Then
+            If course.GetPixel(tempX3, tempy3) = Color.FromArgb(255, line_level, line_level, line_level) Then
                 e.Graphics.FillEllipse(Brushes.Red, CSng(tempX3 - 3), CSng(tempy3 - 3), 6, 6)
                 sensor = sensor Or 8
             Else
@@ -581,16 +581,16 @@ Public Class simulation
     End Sub
 
     Private Sub block_sim_jump_start()
-        Dim bx As Integer
-        Dim by As Integer
+        Dim x As Integer
+        Dim y As Integer
 
         ' Scans row by row, so the start is the first type 1 block in y, then x order. With no
         ' start block, ix and iy keep their current values.
-        For by = 0 To 19
-            For bx = 0 To 19
-                If iType(bx, by) = 1 Then
-                    ix = bx
-                    iy = by
+        For y = 0 To 19
+            For x = 0 To 19
+                If iType(x, y) = 1 Then
+                    ix = x
+                    iy = y
                     Exit Sub
                 End If
             Next
@@ -599,16 +599,16 @@ Public Class simulation
     End Sub
 
     Private Sub block_sim_jump_label()
-        Dim bx As Integer
-        Dim by As Integer
+        Dim x As Integer
+        Dim y As Integer
 
-        For by = 0 To 19
-            For bx = 0 To 19
+        For y = 0 To 19
+            For x = 0 To 19
                 ' Jumps to the first type 3 block, in the same scan order, whose iData1 matches
                 ' this block's. With no match the position stays put and this block repeats.
-                If iType(bx, by) = 3 And iData1(bx, by) = iData1(ix, iy) Then
-                    ix = bx
-                    iy = by
+                If iType(x, y) = 3 And iData1(x, y) = iData1(ix, iy) Then
+                    ix = x
+                    iy = y
                     Exit Sub
                 End If
             Next
@@ -689,8 +689,8 @@ Public Class simulation
     End Sub
 
     Private Sub block_sim_timer_check()
-        Dim temp1 As Integer
-        Dim temp2 As Integer
+        Dim threshold As Integer
+        Dim take_yes As Integer
 
         If evaluation = 1 Then
             timer_mul = 3
@@ -699,35 +699,35 @@ Public Class simulation
         End If
 
         If iData1(ix, iy) < 100 Then
-            temp1 = iData1(ix, iy) * 1 * timer_mul
+            threshold = iData1(ix, iy) * 1 * timer_mul
         Else
-            temp1 = (100 + (iData1(ix, iy) - 100) * 10) * timer_mul
+            threshold = (100 + (iData1(ix, iy) - 100) * 10) * timer_mul
         End If
 
-        temp2 = 0
+        take_yes = 0
         ' Compares the block threshold with the ticks still left on timer_cnt2: 0 takes yes when
         ' more are left, 1 when fewer, 2 when equal and 3 when not equal. Any other value takes
         ' no.
         Select Case (iData2(ix, iy))
             Case 0 '未満
-                If temp1 < timer_cnt2 Then
-                    temp2 = 1
+                If threshold < timer_cnt2 Then
+                    take_yes = 1
                 End If
             Case 1 '超過
-                If temp1 > timer_cnt2 Then
-                    temp2 = 1
+                If threshold > timer_cnt2 Then
+                    take_yes = 1
                 End If
             Case 2 'ちょうど
-                If temp1 = timer_cnt2 Then
-                    temp2 = 1
+                If threshold = timer_cnt2 Then
+                    take_yes = 1
                 End If
             Case 3 '以外
-                If temp1 <> timer_cnt2 Then
-                    temp2 = 1
+                If threshold <> timer_cnt2 Then
+                    take_yes = 1
                 End If
         End Select
 
-        If temp2 = 1 Then
+        If take_yes = 1 Then
             block_sim_jump_next(iYes(ix, iy))
         Else
             block_sim_jump_next(iNo(ix, iy))

@@ -368,9 +368,6 @@ Public Class simulation
     End Sub
 
     Private Sub PictureBox1_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseMove
-        Static x As Integer
-        Static y As Integer
-
         If e.Button = Windows.Forms.MouseButtons.Left Then
 
 
@@ -382,9 +379,6 @@ Public Class simulation
             Else
                 angle_sum = -Math.Atan((e.Y - ay) / (e.X - ax)) + Math.PI
             End If
-
-            x = e.X
-            y = e.Y
 
         End If
     End Sub
@@ -641,18 +635,10 @@ Public Class simulation
     End Sub
 
     Private Sub block_sim_sensor()
-        Dim temp1 As Integer
-        Dim temp2 As Integer
-        Dim temp3 As Integer
-
-        temp1 = sensor 'ブロックシートセンサーデータ
-        temp2 = iData1(ix, iy) 'ブロック設定データ
-        temp3 = iData2(ix, iy) 'ブロック設定データ
-
         ' iData1 is a don't-care mask: its bits are ignored, and every other bit of sensor must
         ' equal the same bit of iData2. E.g. mask 9, data 2: bit 2 must be on, bit 4 off, and bits
         ' 1 and 8 are ignored.
-        If (temp1 Or temp2) = (temp3 Or temp2) Then
+        If (sensor Or iData1(ix, iy)) = (iData2(ix, iy) Or iData1(ix, iy)) Then
             block_sim_jump_next(iYes(ix, iy))
         Else
             block_sim_jump_next(iNo(ix, iy))
@@ -771,8 +757,6 @@ Public Class simulation
     End Sub
 
     Private Sub ini_open()
-        Dim di As System.IO.DirectoryInfo
-
         'ini関連
         sRUN_PWM_R = "30"
         ' Defaults are set first, so a missing or short ini file keeps them. Fields are read in
@@ -784,7 +768,7 @@ Public Class simulation
         Try
             Debug.Print("Path=" + GetSettingPath())
             ' Creates the settings folder so ini_save can create the file on first close.
-            di = System.IO.Directory.CreateDirectory(GetSettingPath())
+            System.IO.Directory.CreateDirectory(GetSettingPath())
         Catch
             Debug.Print("フォルダを作れませんでした Path=" + GetSettingPath())
         End Try
@@ -831,12 +815,10 @@ Public Class simulation
     End Sub
 
     Public Shared Function GetSettingPath() As String
-        Dim dir As String = System.IO.Path.Combine( _
+        Return System.IO.Path.Combine( _
            System.Environment.GetFolderPath( _
            System.Environment.SpecialFolder.ApplicationData), _
            System.Windows.Forms.Application.CompanyName + "\" + My.Application.Info.AssemblyName)
-
-        Return dir
     End Function
 
 End Class
